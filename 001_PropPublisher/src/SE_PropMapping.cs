@@ -3,7 +3,7 @@ using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using PBU;
 using PBU.SolidEdge.Basic;
-using SolidEdgeFramework_PBU;
+using SolidEdgeFramework_VALRETIA;
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -31,10 +31,7 @@ namespace PropPublisher
             ToolGlobalPropertiesExtended globalConfigExtended = GConfig.GlobalConfigExtended;
             int num3 = 1;
             int num4 = num = globalConfigExtended.PropertyMappings.Count;
-            if (num > 0)
-            {
-                aMappings = new cMapping[num - 1 + 1];
-            }
+            aMappings = new cMapping[num - 1 + 1];
 
             int num5 = num4 - 1;
             num3 = 0;
@@ -148,7 +145,7 @@ namespace PropPublisher
                 }
 
                 // aMapKeyFound is parallel to aMappings and must keep the same length. When no
-                // mappings are configured, both arrays stay unassigned.
+                // mappings are configured, aMappings is empty and aMapKeyFound is never read.
                 aMapKeyFound = new bool[checked(aMappings.Length - 1 + 1)];
                 num = num3;
             }
@@ -222,8 +219,7 @@ namespace PropPublisher
             else
             {
                 result = true;
-                // aMappings is not assigned when the configuration holds no mappings, so this
-                // length check needs GetConfiguration to have created the array.
+                // aMappings is empty when the configuration holds no mappings.
                 if (aMappings.Length > 0)
                 {
                     int num = checked(aMappings.Length - 1);

@@ -508,7 +508,7 @@ Public Class VALRETIAAddin
         End Try
     End Sub
 
-    Private Shared Function GetSetupVersion() As Version
+    Friend Shared Function GetSetupVersion() As Version
         Dim rtnVersion As System.Version = Nothing
         Dim sVersion As String = ""
         Try
