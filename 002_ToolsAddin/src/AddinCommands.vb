@@ -36,9 +36,9 @@ Module AddinCommands
             Catch ex As Exception
                 logger.ErrorFormat("Tool {0} not initialised: {1}", entry.ProgId, ex.Message)
             End Try
-            ' A trial or company licence counts only while days are left.
             m_AddinTools.NeedsAnyLicense = True
             m_AddinTools.ToolLicenseMode = LicenseCheck.CheckLicense(entry.ProgId, m_AddinTools.LicenseDaysLeft, m_AddinTools.LicenseCount, m_AddinTools.LicenseErrorText)
+            ' A trial or company licence counts only while days are left.
             entry.IsLicensed = m_AddinTools.ToolLicenseMode = eLicenseForm.Normal OrElse (m_AddinTools.ToolLicenseMode <> eLicenseForm.Invalid AndAlso m_AddinTools.LicenseDaysLeft > 0)
             If Not entry.IsLicensed Then logger.WarnFormat("Tool {0} is not licensed ({1}): {2}", entry.ProgId, m_AddinTools.ToolLicenseMode, m_AddinTools.LicenseErrorText)
         Next
