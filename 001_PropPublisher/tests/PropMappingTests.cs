@@ -10,21 +10,27 @@ namespace PropPublisher.Tests
     {
         private const string Document = "Environment=Part\n[SummaryInformation]\nTitle=BR100 - Bracket\nAuthor=jdoe  \n[ProjectInformation]\nDocument Number=old\n[Custom]\nMaterial=Steel\n";
 
-        private static PropPublisherTool Tool(string mappings, string main = "EnableDialog=False\nEnablePropertyMapping=True")
+        private static PropPublisherTool Tool(string mappings)
         {
             string config = Path.GetTempFileName();
-            File.WriteAllText(config, "[Main]\n" + main + "\n" + mappings);
+            File.WriteAllText(config, "[Main]\nEnableDialog=False\nEnablePropertyMapping=True\n" + mappings);
             var tool = new PropPublisherTool();
             tool.Initialize(config);
             return tool;
         }
 
-        private static string Run(PropPublisherTool tool)
+        private static SolidEdgeDocument NewDocument()
         {
             string file = Path.GetTempFileName();
             File.WriteAllText(file, Document);
-            tool.RunCommand(1, new SolidEdgeDocument(file));
-            return File.ReadAllText(file).Replace("\r", "");
+            return new SolidEdgeDocument(file);
+        }
+
+        private static string Run(PropPublisherTool tool)
+        {
+            SolidEdgeDocument document = NewDocument();
+            tool.RunCommand(1, document);
+            return File.ReadAllText(document.FullName).Replace("\r", "");
         }
 
         [Fact]
@@ -53,9 +59,7 @@ namespace PropPublisher.Tests
         public void MatchedKeyWithNoDialogWhenKeyMatchSuppressesTheDialog()
         {
             Tool("[Mapping1]\nKeyProperty=Custom|Material|Steel\nMapping=Custom|Finish:painted\nNoDialogWhenKeyMatch=True\n");
-            string file = Path.GetTempFileName();
-            File.WriteAllText(file, Document);
-            var document = new SolidEdgeDocument(file);
+            SolidEdgeDocument document = NewDocument();
             SE_PropMapping.InitPropertiesIntern();
             SE_PropMapping.CalculatePropertyMappings(ref document);
             Assert.False(SE_PropMapping.UserDialogWished());
