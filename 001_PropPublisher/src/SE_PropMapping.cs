@@ -384,7 +384,7 @@ namespace PropPublisher
         /// Each "&lt;Coll|Prop&gt;" or "&lt;Prop&gt;" placeholder in the template is replaced by
         /// the property value. "(STDP1)" keeps the text before the first '-' and "(STDP2)" the text
         /// after it. Example: "AB - 12" gives "AB" and "12". The result is null if any property is
-        /// unreadable.
+        /// unreadable, or if a "(STDP1)" value has no '-'.
         /// </summary>
         private static string sGetMappedString(string sMapping, object oDocument)
         {
@@ -459,14 +459,14 @@ namespace PropPublisher
                         text3 = PropertiesIntern.GetProperty(RuntimeHelpers.GetObjectValue(oDocument), array2[i], array3[i]);
                     }
 
-                    if (array4[i] == 1)
+                    if (array4[i] == 1 && text3 != null)
                     {
-                        // With no '-' in the value, IndexOf returns -1 and Substring throws. A
-                        // null property value also throws here, before the null check below.
-                        text3 = text3.Substring(0, text3.IndexOf('-')).Trim();
+                        // With no '-' in the value the template can't be built, and the result is
+                        // null.
+                        text3 = text3.IndexOf('-') >= 0 ? text3.Substring(0, text3.IndexOf('-')).Trim() : null;
                     }
 
-                    if (array4[i] == 2)
+                    if (array4[i] == 2 && text3 != null)
                     {
                         text3 = text3.Substring(checked(text3.IndexOf('-') + 1)).Trim();
                     }

@@ -42,7 +42,9 @@ namespace PropPublisher.Tests
                 "[Mapping3]\nKeyProperty=SummaryInformation|Title\nMapping=ProjectInformation|Document Number:<(STDP1)SummaryInformation|Title>\n" +
                 "[Mapping4]\nKeyProperty=\nMapping=Description:<(STDP2)SummaryInformation|Title> in <Material>\n" +
                 "[Mapping5]\nKeyProperty=\nMapping=SummaryInformation|Author:<SummaryInformation|Author>\n" +
-                "[Mapping6]\nKeyProperty=\nMapping=Custom|Note:<Missing>\n");
+                "[Mapping6]\nKeyProperty=\nMapping=Custom|Note:<Missing>\n" +
+                "[Mapping7]\nKeyProperty=\nMapping=Custom|Code:<(STDP1)SummaryInformation|Author>\n" +
+                "[Mapping8]\nKeyProperty=\nMapping=Custom|Part:<(STDP2)Custom|Missing>\n");
 
             // The unchanged Author keeps its trailing spaces: only changed values are written, trimmed.
             Assert.Equal("Environment=Part\n[SummaryInformation]\nTitle=BR100 - Bracket\nAuthor=jdoe  \n[ProjectInformation]\nDocument Number=BR100\n" +
