@@ -80,7 +80,7 @@ namespace PropPublisher
             int num = text.IndexOf(sMarkerChar1);
             if (num >= 0)
             {
-                num2 = text.IndexOf(text2, num);
+                num2 = text.IndexOf(text2, checked(num + 1));
             }
             else
             {
@@ -93,17 +93,15 @@ namespace PropPublisher
                 if (Operators.CompareString(text3, sReplName, false) == 0)
                 {
                     text = text.Substring(0, num) + sNewString + text.Substring(checked(num2 + 1));
-                    // After a replacement the search starts over at position 0, because the
-                    // inserted text moves every later index. A new value that itself contains
-                    // "<name>" would make this loop forever.
-                    num = 0;
-                    num2 = 0;
+                    // The search goes on after the inserted text, so a new value that itself
+                    // contains "<name>" is not replaced again.
+                    num2 = checked(num + sNewString.Length - 1);
                 }
 
-                num = text.IndexOf(sMarkerChar1, num2);
+                num = text.IndexOf(sMarkerChar1, checked(num2 + 1));
                 if (num >= 0)
                 {
-                    num2 = text.IndexOf(text2, num);
+                    num2 = text.IndexOf(text2, checked(num + 1));
                 }
             }
 
