@@ -18,6 +18,7 @@ Module SEHomeLinks
         Dim LinksKeyValues() As String
         RegKeyPath = getRegistryPath(CurrentSEVersion)
         CurrentLinksKey = Registry.CurrentUser.OpenSubKey(RegKeyPath & "\StartupPage\CurrentLinks")
+        If CurrentLinksKey Is Nothing Then Exit Sub
         LinksKeyValues = CurrentLinksKey.GetValueNames
         For Each s As String In LinksKeyValues
         Next

@@ -108,6 +108,8 @@ Public Class VALRETIAAddin
         logger.Info("terminate command")
         TerminateCommands()
         UnhookAllEvents()
+        ' Clearing the WithEvents field detaches EdgeAppEvents_AfterEnvironmentActivate.
+        EdgeAppEvents = Nothing
         logger.Info("After terminate")
     End Sub
 
@@ -256,9 +258,9 @@ Public Class VALRETIAAddin
         Dim NewCommandText As String = GetCommandUpdateText(CommandID)
         If Not String.IsNullOrEmpty(NewCommandText) Then
             logger.DebugFormat("Command active={0}, {1}={2}", nCmdFlags, CommandID, NewCommandText)
-            ' 1024 replaces, not adds to, the flags from UpdateToolCommand, so a command with
-            ' update text loses its disabled and checked bits.
-            nCmdFlags = 1024 ' Text=1024
+            ' 1024 is added to the flags from UpdateToolCommand, so the disabled and checked bits
+            ' stay.
+            nCmdFlags = nCmdFlags Or 1024 ' Text=1024
 
             ' To override the default command name, change the value of the Text parameter
             MenuItemText = NewCommandText
