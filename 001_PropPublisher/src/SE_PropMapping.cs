@@ -110,6 +110,8 @@ namespace PropPublisher
                         else
                         {
                             flag = false;
+                            cMapping.sDestProp = "";
+                            cMapping.sDestColl = "";
                         }
 
                         cMapping.sMapping = array[1];
