@@ -30,9 +30,6 @@ namespace AMS.Profile
 
         public string GetValue(string section, string entry, string defaultValue) => (string)GetValue(section, entry) ?? defaultValue;
 
-        public int GetValue(string section, string entry, int defaultValue) =>
-            int.TryParse((string)GetValue(section, entry), out int value) ? value : defaultValue;
-
         public bool GetValue(string section, string entry, bool defaultValue)
         {
             string value = (string)GetValue(section, entry);
