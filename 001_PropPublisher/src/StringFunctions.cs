@@ -1,12 +1,8 @@
-using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using System;
-using System.Runtime.CompilerServices;
 
 namespace PropPublisher
 {
-    [StandardModule]
-    internal sealed class StringFunctions
+    internal static class StringFunctions
     {
         /// <summary>
         /// Returns the text between the next start marker at or after nStart and the following end
@@ -16,46 +12,43 @@ namespace PropPublisher
         /// </summary>
         public static string sGetNamedSubString(ref int nStart, string sSource, string sMarkerChar1, string sMarkerChar2 = "")
         {
-            string text = "";
-            if (Operators.CompareString(sMarkerChar2, "", false) == 0)
+            string subString = "";
+            if (string.IsNullOrEmpty(sMarkerChar2))
             {
                 sMarkerChar2 = sMarkerChar1;
             }
 
             try
             {
-                int num = sSource.IndexOf(sMarkerChar1, nStart);
-                int num2 = 0;
-                if (num >= 0)
+                int startPos = sSource.IndexOf(sMarkerChar1, nStart);
+                int endPos = 0;
+                if (startPos >= 0)
                 {
-                    num2 = sSource.IndexOf(sMarkerChar2, checked(num + 1));
-                    if (num2 == -1)
+                    endPos = sSource.IndexOf(sMarkerChar2, startPos + 1);
+                    if (endPos == -1)
                     {
                         // With no closing marker, the text runs to the second-last character, and
                         // the last character is left out.
-                        num2 = checked(sSource.Length - 1);
+                        endPos = sSource.Length - 1;
                     }
 
-                    nStart = checked(num2 + 1);
+                    nStart = endPos + 1;
                 }
                 else
                 {
                     nStart = 0;
                 }
 
-                if (num >= 0 & num2 >= 0)
+                if (startPos >= 0 && endPos >= 0)
                 {
-                    text = checked(sSource.Substring(num + 1, num2 - num - 1));
+                    subString = sSource.Substring(startPos + 1, endPos - startPos - 1);
                 }
             }
-            catch (Exception projectError)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(projectError);
-                Exception ex = projectError;
-                ProjectData.ClearProjectError();
             }
 
-            return text;
+            return subString;
         }
 
         /// <summary>
@@ -64,48 +57,48 @@ namespace PropPublisher
         /// </summary>
         public static string sReplaceNamedSubString(string sSource, string sReplName, string sNewString, string sMarkerChar1, string sMarkerChar2 = "")
         {
-            string text = sSource;
-            string text2;
-            string text3;
-            int num2;
-            if (Operators.CompareString(sMarkerChar2, "", false) == 0)
+            string result = sSource;
+            string endMarker;
+            string name;
+            int endPos;
+            if (string.IsNullOrEmpty(sMarkerChar2))
             {
-                text2 = sMarkerChar1;
+                endMarker = sMarkerChar1;
             }
             else
             {
-                text2 = sMarkerChar2;
+                endMarker = sMarkerChar2;
             }
 
-            int num = text.IndexOf(sMarkerChar1);
-            if (num >= 0)
+            int startPos = result.IndexOf(sMarkerChar1);
+            if (startPos >= 0)
             {
-                num2 = text.IndexOf(text2, checked(num + 1));
+                endPos = result.IndexOf(endMarker, startPos + 1);
             }
             else
             {
-                num2 = -1;
+                endPos = -1;
             }
 
-            while (num >= 0 & num2 >= 0)
+            while (startPos >= 0 && endPos >= 0)
             {
-                text3 = checked(text.Substring(num + 1, num2 - num - 1));
-                if (Operators.CompareString(text3, sReplName, false) == 0)
+                name = result.Substring(startPos + 1, endPos - startPos - 1);
+                if (name == sReplName)
                 {
-                    text = text.Substring(0, num) + sNewString + text.Substring(checked(num2 + 1));
+                    result = result.Substring(0, startPos) + sNewString + result.Substring(endPos + 1);
                     // The search goes on after the inserted text, so a new value that itself
                     // contains "<name>" is not replaced again.
-                    num2 = checked(num + sNewString.Length - 1);
+                    endPos = startPos + sNewString.Length - 1;
                 }
 
-                num = text.IndexOf(sMarkerChar1, checked(num2 + 1));
-                if (num >= 0)
+                startPos = result.IndexOf(sMarkerChar1, endPos + 1);
+                if (startPos >= 0)
                 {
-                    num2 = text.IndexOf(text2, checked(num + 1));
+                    endPos = result.IndexOf(endMarker, startPos + 1);
                 }
             }
 
-            return text;
+            return result;
         }
     }
 }
