@@ -1,18 +1,15 @@
 using AMS.Profile;
 using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using PBU;
 using PBU.SolidEdge.Basic;
 using SolidEdgeFramework_VALRETIA;
 using System;
 using System.Collections;
 using System.Collections.Generic;
-using System.Runtime.CompilerServices;
 
 namespace PropPublisher
 {
-    [StandardModule]
-    internal sealed class SE_PropMapping
+    internal static class SE_PropMapping
     {
         private static MyProgramOptions GConfig;
         private static string sCurrentUser;
@@ -23,161 +20,153 @@ namespace PropPublisher
 
         public static void GetConfiguration(MyProgramOptions MyConfig)
         {
-            // num keeps the configured mapping count until the loop ends; afterwards it is set to
-            // the number of mappings actually built, which is what the log loop uses.
-            int num;
-            SE_PropMapping.GConfig = MyConfig;
+            // mappingCount keeps the configured mapping count until the loop ends; afterwards it is
+            // set to the number of mappings actually built, which is what the log loop uses.
+            int mappingCount;
+            GConfig = MyConfig;
             PropertiesIntern = new cPropertiesIntern();
             ToolGlobalPropertiesExtended globalConfigExtended = GConfig.GlobalConfigExtended;
-            int num3 = 1;
-            int num4 = num = globalConfigExtended.PropertyMappings.Count;
-            aMappings = new cMapping[num - 1 + 1];
+            mappingCount = globalConfigExtended.PropertyMappings.Count;
+            aMappings = new cMapping[mappingCount];
 
-            int num5 = num4 - 1;
-            num3 = 0;
-            bool flag;
-            string[] array;
-            string[] array2;
-            while (num3 <= num5)
+            int mapIndex = 0;
+            bool setDestination;
+            string[] parts;
+            string[] destParts;
+            while (mapIndex < mappingCount)
             {
-                flag = true;
+                setDestination = true;
                 // A key written as "Collection|Property|Value" is split on '|'. A single part
                 // means a property in the Custom collection; an empty single part means the
                 // mapping has no condition.
-                array = globalConfigExtended.PropertyMappings[num3].KeyProperty.Split('|');
-                if (array.Length <= 1)
+                parts = globalConfigExtended.PropertyMappings[mapIndex].KeyProperty.Split('|');
+                if (parts.Length <= 1)
                 {
-                    if (Operators.CompareString(array[0], "", false) == 0)
+                    if (parts[0] == "")
                     {
-                        aMappings[num3] = new cMapping();
-                        cMapping cMapping = aMappings[num3];
-                        cMapping.sKeyColl = "";
-                        cMapping.sKeyProp = "";
+                        aMappings[mapIndex] = new cMapping();
+                        cMapping mapping = aMappings[mapIndex];
+                        mapping.sKeyColl = "";
+                        mapping.sKeyProp = "";
                     }
                     else
                     {
-                        aMappings[num3] = new cMapping();
-                        cMapping cMapping = aMappings[num3];
-                        cMapping.sKeyColl = "Custom";
-                        cMapping.sKeyProp = array[0];
+                        aMappings[mapIndex] = new cMapping();
+                        cMapping mapping = aMappings[mapIndex];
+                        mapping.sKeyColl = "Custom";
+                        mapping.sKeyProp = parts[0];
                     }
                 }
-                else if (array.Length >= 2)
+                else if (parts.Length >= 2)
                 {
-                    aMappings[num3] = new cMapping();
-                    cMapping cMapping = aMappings[num3];
-                    cMapping.sKeyColl = array[0];
-                    cMapping.sKeyProp = array[1];
+                    aMappings[mapIndex] = new cMapping();
+                    cMapping mapping = aMappings[mapIndex];
+                    mapping.sKeyColl = parts[0];
+                    mapping.sKeyProp = parts[1];
                     // An empty collection or property in the two-part form disables the
                     // destination setup below, yet the mapping stays in the array with null
                     // destination fields.
-                    if (Operators.CompareString(cMapping.sKeyColl, "", false) == 0 | Operators.CompareString(cMapping.sKeyProp, "", false) == 0)
+                    if (mapping.sKeyColl == "" || mapping.sKeyProp == "")
                     {
-                        flag = false;
+                        setDestination = false;
                     }
 
                     // NoDialogWhenKeyFound is only copied for keys with an explicit collection, so
                     // single-part keys always leave the dialog enabled.
-                    cMapping.NoDialogWhenKeyFound = globalConfigExtended.PropertyMappings[num3].NoDialogWhenKeyMatch;
+                    mapping.NoDialogWhenKeyFound = globalConfigExtended.PropertyMappings[mapIndex].NoDialogWhenKeyMatch;
                 }
 
-                if (array.Length >= 3)
+                if (parts.Length >= 3)
                 {
                     // The third part is the required key value. When it is absent sKeyValue stays
                     // null, and then any value the key property has counts as a match.
-                    aMappings[num3].sKeyValue = array[2];
+                    aMappings[mapIndex].sKeyValue = parts[2];
                 }
 
-                if (flag)
+                if (setDestination)
                 {
-                    cMapping cMapping = aMappings[num3];
+                    cMapping mapping = aMappings[mapIndex];
                     // The mapping text has the form "Dest:Template". Only the first ':' split
                     // matters, so a template containing ':' is cut at that point.
-                    array = GConfig.GlobalConfigExtended.PropertyMappings[num3].Mapping.Split(':');
-                    if (array.Length > 1)
+                    parts = GConfig.GlobalConfigExtended.PropertyMappings[mapIndex].Mapping.Split(':');
+                    if (parts.Length > 1)
                     {
-                        array2 = array[0].Split('|');
-                        if (array2.Length > 1)
+                        destParts = parts[0].Split('|');
+                        if (destParts.Length > 1)
                         {
-                            cMapping.sDestColl = array2[0];
-                            cMapping.sDestProp = array2[1];
+                            mapping.sDestColl = destParts[0];
+                            mapping.sDestProp = destParts[1];
                         }
-                        else if (Operators.CompareString(array2[0], "", false) != 0)
+                        else if (destParts[0] != "")
                         {
-                            cMapping.sDestProp = array2[0];
-                            cMapping.sDestColl = "Custom";
+                            mapping.sDestProp = destParts[0];
+                            mapping.sDestColl = "Custom";
                         }
                         else
                         {
-                            flag = false;
-                            cMapping.sDestProp = "";
-                            cMapping.sDestColl = "";
+                            setDestination = false;
+                            mapping.sDestProp = "";
+                            mapping.sDestColl = "";
                         }
 
-                        cMapping.sMapping = array[1];
+                        mapping.sMapping = parts[1];
                     }
                     else
                     {
-                        flag = false;
-                        cMapping.sDestProp = "";
-                        cMapping.sDestColl = "";
-                        cMapping.sMapping = "";
+                        setDestination = false;
+                        mapping.sDestProp = "";
+                        mapping.sDestColl = "";
+                        mapping.sMapping = "";
                     }
 
                     // -1 marks a mapping without a dialog field. It is replaced only when the
                     // dialog is enabled.
-                    cMapping.nPropFieldIndex = -1;
+                    mapping.nPropFieldIndex = -1;
                     if (GConfig.GlobalConfigMain.EnableDialog)
                     {
-                        cMapping.nPropFieldIndex = SE_AskProperties.SetPropDialogIndex(cMapping.sDestColl, cMapping.sDestProp, num3);
+                        mapping.nPropFieldIndex = SE_AskProperties.SetPropDialogIndex(mapping.sDestColl, mapping.sDestProp, mapIndex);
                     }
                 }
 
-                num3 = checked(num3 + 1);
+                mapIndex++;
             }
 
-            if (num > 0)
+            if (mappingCount > 0)
             {
-                if (num > num3)
+                if (mappingCount > mapIndex)
                 {
                     // The array is shrunk only if fewer mappings were built than configured. With
-                    // the loop running over every index, num3 ends equal to num, so this does not
-                    // happen here.
-                    aMappings = (cMapping[])Utils.CopyArray(aMappings, new cMapping[num3 - 1 + 1]);
+                    // the loop running over every index, mapIndex ends equal to mappingCount, so
+                    // this does not happen here.
+                    Array.Resize(ref aMappings, mapIndex);
                 }
 
                 // aMapKeyFound is parallel to aMappings and must keep the same length. When no
                 // mappings are configured, aMappings is empty and aMapKeyFound is never read.
-                aMapKeyFound = new bool[checked(aMappings.Length - 1 + 1)];
-                num = num3;
+                aMapKeyFound = new bool[aMappings.Length];
+                mappingCount = mapIndex;
             }
 
             if (GConfig.GlobalConfigMain.EnablePropertyMapping)
             {
                 Tool_Commons.g_Logging.WriteLog("CONF", 0, 0, "::Mapping:: ON");
-                Tool_Commons.g_Logging.WriteLog("CONF", 0, 0, "Mappings: " + Conversions.ToString(num));
-                int num6 = checked(num - 1);
-                for (num3 = 0; num3 <= num6; num3 = checked(num3 + 1))
+                Tool_Commons.g_Logging.WriteLog("CONF", 0, 0, "Mappings: " + mappingCount);
+                for (mapIndex = 0; mapIndex < mappingCount; mapIndex++)
                 {
-                    var cMapping = aMappings[num3];
-                    Tool_Commons.g_Logging.WriteLog("CONF", 0, 0, "Mapping " + Conversions.ToString(num3) + ": IF <" + cMapping.sKeyColl + ">|<" + cMapping.sKeyProp + "> == (" + cMapping.sKeyValue + ") THEN <" + cMapping.sDestColl + ">|<" + cMapping.sDestProp + "> := <" + cMapping.sMapping + ">,  Dialog=" + (!cMapping.NoDialogWhenKeyFound).ToString());
+                    cMapping mapping = aMappings[mapIndex];
+                    Tool_Commons.g_Logging.WriteLog("CONF", 0, 0, "Mapping " + mapIndex + ": IF <" + mapping.sKeyColl + ">|<" + mapping.sKeyProp + "> == (" + mapping.sKeyValue + ") THEN <" + mapping.sDestColl + ">|<" + mapping.sDestProp + "> := <" + mapping.sMapping + ">,  Dialog=" + (!mapping.NoDialogWhenKeyFound).ToString());
                 }
 
                 Tool_Commons.g_Logging.WriteLog("CONF", 0, 0, "User replaces Standard name <" + globalConfigExtended.StandardUsername + ">");
-                Tool_Commons.g_Logging.WriteLog("CONF", 0, 0, "Users: " + Conversions.ToString(globalConfigExtended.User.Count));
-                using (List<UserTranslation>.Enumerator enumerator = globalConfigExtended.User.GetEnumerator())
+                Tool_Commons.g_Logging.WriteLog("CONF", 0, 0, "Users: " + globalConfigExtended.User.Count);
+                foreach (UserTranslation user in globalConfigExtended.User)
                 {
-                    UserTranslation current;
-                    while (enumerator.MoveNext())
-                    {
-                        current = enumerator.Current;
-                        Tool_Commons.g_Logging.WriteLog("CONF", 0, 0, "Replace " + current.ToString());
-                    }
-
-                    // The return skips the "OFF" log line, so that line is written only when
-                    // mapping is disabled.
-                    return;
+                    Tool_Commons.g_Logging.WriteLog("CONF", 0, 0, "Replace " + user.ToString());
                 }
+
+                // The return skips the "OFF" log line, so that line is written only when mapping is
+                // disabled.
+                return;
             }
 
             Tool_Commons.g_Logging.WriteLog("CONF", 0, 0, "::Mapping:: OFF");
@@ -224,10 +213,9 @@ namespace PropPublisher
                 // aMappings is empty when the configuration holds no mappings.
                 if (aMappings.Length > 0)
                 {
-                    int num = checked(aMappings.Length - 1);
-                    for (int i = 0; i <= num; i = checked(i + 1))
+                    for (int i = 0; i < aMappings.Length; i++)
                     {
-                        if (aMapKeyFound[i] & aMappings[i].NoDialogWhenKeyFound)
+                        if (aMapKeyFound[i] && aMappings[i].NoDialogWhenKeyFound)
                         {
                             Tool_Commons.g_Logging.WriteLog("MAP ", 4, "No Dialog, Key found: " + aMappings[i].sKeyProp);
                             result = false;
@@ -244,22 +232,20 @@ namespace PropPublisher
         {
             // When the dialog ran, the mappings are computed again, so templates pick up values
             // the user entered in the meantime.
-            if (GConfig.GlobalConfigMain.EnableDialog & Tool_Commons.DoDialog)
+            if (GConfig.GlobalConfigMain.EnableDialog && Tool_Commons.DoDialog)
             {
                 CalculatePropertyMappings(ref oDocument);
             }
 
             Tool_Commons.g_Logging.WriteLog("MAP ", 4, "Save changed Properties");
-            foreach (object obj in PropertiesIntern)
+            foreach (cProperty property in PropertiesIntern)
             {
-                cProperty cProperty = (cProperty)obj;
-                var cProperty2 = cProperty;
-                if (cProperty2.Changed)
+                if (property.Changed)
                 {
-                    Tool_Commons.g_Logging.WriteLog("MAP ", 4, string.Format("Set property {0} in {1} = {2}", cProperty2.PropName, cProperty2.PropCollection, cProperty2.Value));
+                    Tool_Commons.g_Logging.WriteLog("MAP ", 4, string.Format("Set property {0} in {1} = {2}", property.PropName, property.PropCollection, property.Value));
                     // The value is trimmed only when written to the document; the cached value
                     // keeps any surrounding spaces.
-                    SEProperties.SetDocPropertyByName(oDocument, cProperty2.PropCollection, cProperty2.PropName, cProperty2.Value.Trim());
+                    SEProperties.SetDocPropertyByName(oDocument, property.PropCollection, property.PropName, property.Value.Trim());
                 }
             }
         }
@@ -273,14 +259,12 @@ namespace PropPublisher
 
             Tool_Commons.g_Logging.IndentLog();
             Tool_Commons.g_Logging.WriteLog("MAP ", 2, "Calculate all mappings");
-            int num = 0;
-            int num2 = checked(aMappings.Length - 1);
-            for (num = 0; num <= num2; num = checked(num + 1))
+            for (int mapIndex = 0; mapIndex < aMappings.Length; mapIndex++)
             {
                 // Every flag is reset before its mapping is evaluated, so a key that stops
                 // matching no longer suppresses the dialog.
-                aMapKeyFound[num] = false;
-                CalculateMapping(num, ref oDocument);
+                aMapKeyFound[mapIndex] = false;
+                CalculateMapping(mapIndex, ref oDocument);
             }
 
             Tool_Commons.g_Logging.UnindentLog();
@@ -296,27 +280,27 @@ namespace PropPublisher
             Tool_Commons.g_Logging.IndentLog();
             Tool_Commons.g_Logging.LoggingModule = "MAP ";
             string result = null;
-            string stdProp;
-            if (Mapindex >= 0 & Mapindex < aMappings.Length)
+            string keyPropertyValue;
+            if (Mapindex >= 0 && Mapindex < aMappings.Length)
             {
-                cMapping cMapping = aMappings[Mapindex];
+                cMapping mapping = aMappings[Mapindex];
                 // With no key collection and no key property, the mapping has no condition; the
                 // empty string stands in for a found key, so it always applies.
-                if (Operators.CompareString(cMapping.sKeyColl, "", false) == 0 & Operators.CompareString(cMapping.sKeyProp, "", false) == 0)
+                if (mapping.sKeyColl == "" && mapping.sKeyProp == "")
                 {
-                    stdProp = "";
+                    keyPropertyValue = "";
                     hasCondition = false;
                 }
                 else
                 {
-                    stdProp = PropertiesIntern.GetProperty(oDocument, cMapping.sKeyColl, cMapping.sKeyProp);
+                    keyPropertyValue = PropertiesIntern.GetProperty(oDocument, mapping.sKeyColl, mapping.sKeyProp);
                 }
 
-                if (stdProp != null)
+                if (keyPropertyValue != null)
                 {
-                    if (cMapping.sKeyValue != null)
+                    if (mapping.sKeyValue != null)
                     {
-                        if (Operators.CompareString(cMapping.sKeyValue, stdProp, false) == 0)
+                        if (mapping.sKeyValue == keyPropertyValue)
                         {
                             aMapKeyFound[Mapindex] = true;
                         }
@@ -330,15 +314,15 @@ namespace PropPublisher
                     {
                         if (hasCondition)
                         {
-                            Tool_Commons.g_Logging.WriteLog(1, string.Format("#{0}: Key found, {1} in {2}{3}", Mapindex, cMapping.sKeyProp, cMapping.sKeyColl, Interaction.IIf(cMapping.sKeyValue != null, "value=\"" + cMapping.sKeyValue + "\"", "").ToString()));
+                            Tool_Commons.g_Logging.WriteLog(1, string.Format("#{0}: Key found, {1} in {2}{3}", Mapindex, mapping.sKeyProp, mapping.sKeyColl, (mapping.sKeyValue != null ? "value=\"" + mapping.sKeyValue + "\"" : "")));
                         }
                         else
                         {
                             Tool_Commons.g_Logging.WriteLog(1, string.Format("#{0}: No condition", Mapindex));
                         }
 
-                        string newValue = sGetMappedString(cMapping.sMapping, oDocument);
-                        Tool_Commons.g_Logging.WriteLog(3, string.Format("Do mapping : {0} ==> {1}({2})", cMapping.sMapping, cMapping.sDestProp, cMapping.sDestColl));
+                        string newValue = sGetMappedString(mapping.sMapping, oDocument);
+                        Tool_Commons.g_Logging.WriteLog(3, string.Format("Do mapping : {0} ==> {1}({2})", mapping.sMapping, mapping.sDestProp, mapping.sDestColl));
                         if (newValue == null)
                         {
                             Tool_Commons.g_Logging.WriteLog(1, "Error when combining new string");
@@ -354,9 +338,9 @@ namespace PropPublisher
                             // target before the new value is assigned. SetPropertyValue only
                             // updates entries that already exist, so without it the write would be
                             // lost.
-                            var currentValue = PropertiesIntern.GetTargetProperty(oDocument, cMapping.sDestColl, cMapping.sDestProp);
+                            PropertiesIntern.GetTargetProperty(oDocument, mapping.sDestColl, mapping.sDestProp);
                             result = newValue;
-                            PropertiesIntern.SetPropertyValue(cMapping.sDestColl, cMapping.sDestProp, newValue);
+                            PropertiesIntern.SetPropertyValue(mapping.sDestColl, mapping.sDestProp, newValue);
                         }
                     }
                     else
@@ -364,17 +348,16 @@ namespace PropPublisher
                         // Reading the current value and writing it back leaves the target
                         // unchanged, but it puts the target in the cache and marks it as a map
                         // target.
-                        var currentValue = PropertiesIntern.GetTargetProperty(oDocument, cMapping.sDestColl, cMapping.sDestProp);
-                        PropertiesIntern.SetPropertyValue(cMapping.sDestColl, cMapping.sDestProp, currentValue);
-                        Tool_Commons.g_Logging.WriteLog(2, string.Format("#{0}: Key not found: {1} in {2}{3}", Mapindex, cMapping.sKeyProp, cMapping.sKeyColl, Interaction.IIf(cMapping.sKeyValue != null, "value=\"" + cMapping.sKeyValue + "\"", "").ToString()));
+                        var currentValue = PropertiesIntern.GetTargetProperty(oDocument, mapping.sDestColl, mapping.sDestProp);
+                        PropertiesIntern.SetPropertyValue(mapping.sDestColl, mapping.sDestProp, currentValue);
+                        Tool_Commons.g_Logging.WriteLog(2, string.Format("#{0}: Key not found: {1} in {2}{3}", Mapindex, mapping.sKeyProp, mapping.sKeyColl, (mapping.sKeyValue != null ? "value=\"" + mapping.sKeyValue + "\"" : "")));
                     }
                 }
                 else
                 {
-                    var currentValue = PropertiesIntern.GetTargetProperty(oDocument, cMapping.sDestColl, cMapping.sDestProp);
-                    PropertiesIntern.SetPropertyValue(cMapping.sDestColl, cMapping.sDestProp, currentValue);
-                    string message = string.Format("#{0}: Key Property not found: {1} in {2}", Mapindex, cMapping.sKeyProp, cMapping.sKeyColl);
-                    Tool_Commons.g_Logging.WriteLog(3, message);
+                    var currentValue = PropertiesIntern.GetTargetProperty(oDocument, mapping.sDestColl, mapping.sDestProp);
+                    PropertiesIntern.SetPropertyValue(mapping.sDestColl, mapping.sDestProp, currentValue);
+                    Tool_Commons.g_Logging.WriteLog(3, string.Format("#{0}: Key Property not found: {1} in {2}", Mapindex, mapping.sKeyProp, mapping.sKeyColl));
                 }
             }
 
@@ -392,47 +375,47 @@ namespace PropPublisher
         {
             string result;
             // At most 11 placeholders are allowed; a twelfth overflows these arrays.
-            string[] array = new string[11];
-            string[] array2 = new string[11];
-            string[] array3 = new string[11];
-            int[] array4 = new int[11];
-            if (Operators.CompareString(sMapping, "", false) != 0)
+            string[] placeholders = new string[11];
+            string[] collections = new string[11];
+            string[] propertyNames = new string[11];
+            int[] splitModes = new int[11];
+            if (!string.IsNullOrEmpty(sMapping))
             {
-                int num = 0;
-                int num2 = 0;
-                string text = StringFunctions.sGetNamedSubString(ref num2, sMapping, "<", ">");
-                while (num2 > 0)
+                int count = 0;
+                int position = 0;
+                string placeholder = StringFunctions.sGetNamedSubString(ref position, sMapping, "<", ">");
+                while (position > 0)
                 {
-                    array[num] = text;
-                    if (Operators.CompareString(text, "", false) != 0)
+                    placeholders[count] = placeholder;
+                    if (placeholder != "")
                     {
-                        string[] array5 = text.Split('|');
-                        array4[num] = 0;
-                        if (array5.Length >= 2)
+                        string[] parts = placeholder.Split('|');
+                        splitModes[count] = 0;
+                        if (parts.Length >= 2)
                         {
-                            array2[num] = array5[0];
-                            array3[num] = array5[1];
-                            if (array2[num].StartsWith("(STDP1)"))
+                            collections[count] = parts[0];
+                            propertyNames[count] = parts[1];
+                            if (collections[count].StartsWith("(STDP1)"))
                             {
-                                array4[num] = 1;
-                                array2[num] = array5[0].Substring("(STDP1)".Length);
+                                splitModes[count] = 1;
+                                collections[count] = parts[0].Substring("(STDP1)".Length);
                             }
-                            else if (array2[num].StartsWith("(STDP2)"))
+                            else if (collections[count].StartsWith("(STDP2)"))
                             {
-                                array4[num] = 2;
-                                array2[num] = array5[0].Substring("(STDP2)".Length);
+                                splitModes[count] = 2;
+                                collections[count] = parts[0].Substring("(STDP2)".Length);
                             }
-                            num = checked(num + 1);
+                            count++;
                         }
-                        else if (array5.Length >= 1)
+                        else if (parts.Length >= 1)
                         {
-                            array2[num] = "Custom";
-                            array3[num] = array5[0];
-                            num = checked(num + 1);
+                            collections[count] = "Custom";
+                            propertyNames[count] = parts[0];
+                            count++;
                         }
                         else
                         {
-                            num = 0;
+                            count = 0;
                             result = "ERROR";
                             break;
                         }
@@ -441,52 +424,51 @@ namespace PropPublisher
                     {
                         // An empty placeholder "<>" takes a slot whose property name stays null;
                         // it is replaced with an empty string below.
-                        num = checked(num + 1);
+                        count++;
                     }
 
-                    text = StringFunctions.sGetNamedSubString(ref num2, sMapping, "<", ">");
+                    placeholder = StringFunctions.sGetNamedSubString(ref position, sMapping, "<", ">");
                 }
 
-                string text2 = sMapping;
-                int num3 = checked(num - 1);
-                for (int i = 0; i <= num3; i = checked(i + 1))
+                string mapped = sMapping;
+                for (int i = 0; i < count; i++)
                 {
-                    string text3;
-                    if (array3[i] == null)
+                    string value;
+                    if (propertyNames[i] == null)
                     {
-                        text3 = "";
+                        value = "";
                     }
                     else
                     {
-                        text3 = PropertiesIntern.GetProperty(RuntimeHelpers.GetObjectValue(oDocument), array2[i], array3[i]);
+                        value = PropertiesIntern.GetProperty(oDocument, collections[i], propertyNames[i]);
                     }
 
-                    if (array4[i] == 1 && text3 != null)
+                    if (splitModes[i] == 1 && value != null)
                     {
                         // With no '-' in the value the template can't be built, and the result is
                         // null.
-                        text3 = text3.IndexOf('-') >= 0 ? text3.Substring(0, text3.IndexOf('-')).Trim() : null;
+                        value = value.IndexOf('-') >= 0 ? value.Substring(0, value.IndexOf('-')).Trim() : null;
                     }
 
-                    if (array4[i] == 2 && text3 != null)
+                    if (splitModes[i] == 2 && value != null)
                     {
-                        text3 = text3.Substring(checked(text3.IndexOf('-') + 1)).Trim();
+                        value = value.Substring(value.IndexOf('-') + 1).Trim();
                     }
 
-                    if (text3 != null)
+                    if (value != null)
                     {
                         // Each replacement goes through the whole current text, so every
                         // placeholder with the same name is filled at once.
-                        text2 = StringFunctions.sReplaceNamedSubString(text2, array[i], text3, "<", ">");
+                        mapped = StringFunctions.sReplaceNamedSubString(mapped, placeholders[i], value, "<", ">");
                     }
                     else
                     {
-                        text2 = null;
+                        mapped = null;
                         break;
                     }
                 }
 
-                result = text2;
+                result = mapped;
             }
             else
             {
@@ -509,16 +491,11 @@ namespace PropPublisher
         /// </summary>
         internal class cPropertiesIntern : IEnumerable
         {
-            private System.Collections.Generic.SortedList<string, cProperty> _PropertiesList;
+            private SortedList<string, cProperty> _PropertiesList;
             public cPropertiesIntern() => _PropertiesList = new SortedList<string, cProperty>();
 
             public void Clear()
             {
-                foreach (object obj in _PropertiesList.Values)
-                {
-                    cProperty cProperty = (cProperty)obj;
-                }
-
                 _PropertiesList.Clear();
             }
 
@@ -527,8 +504,7 @@ namespace PropPublisher
                 string key = cProperty.Key(sCollection, sPropertyName);
                 if (_PropertiesList.ContainsKey(key))
                 {
-                    cProperty cProperty = _PropertiesList[key];
-                    cProperty.Value = sValue;
+                    _PropertiesList[key].Value = sValue;
                 }
             }
 
@@ -536,7 +512,7 @@ namespace PropPublisher
             {
                 bool isChanged = false;
                 bool isMapTarget = false;
-                var result = GetProperty(RuntimeHelpers.GetObjectValue(oDocument), sCollection, sPropertyName, ref isChanged, ref isMapTarget);
+                var result = GetProperty(oDocument, sCollection, sPropertyName, ref isChanged, ref isMapTarget);
                 // The indexer needs the key to exist. It does only when a document was passed, or
                 // when the property was cached before.
                 _PropertiesList[cProperty.Key(sCollection, sPropertyName)].IsMapTarget = true;
@@ -545,55 +521,53 @@ namespace PropPublisher
 
             public string GetProperty(object oDocument, string sCollection, string sPropertyName)
             {
-                bool flag = false;
-                bool flag2 = false;
-                return GetProperty(RuntimeHelpers.GetObjectValue(oDocument), sCollection, sPropertyName, ref flag, ref flag2);
+                bool isChanged = false;
+                bool isMapTarget = false;
+                return GetProperty(oDocument, sCollection, sPropertyName, ref isChanged, ref isMapTarget);
             }
 
             public string GetProperty(object oDocument, string sCollection, string sPropertyName, ref bool IsChanged, ref bool IsMapTarget)
             {
-                string text = null;
+                string value = null;
                 string key = cProperty.Key(sCollection, sPropertyName);
 
+                if (oDocument != null)
                 {
-                    if (oDocument != null)
+                    if (_PropertiesList.ContainsKey(key))
                     {
-                        if (_PropertiesList.ContainsKey(key))
-                        {
-                            cProperty cProperty = _PropertiesList[key];
-                            text = cProperty.Value;
-                            IsChanged = cProperty.Changed;
-                            IsMapTarget = cProperty.IsMapTarget;
-                        }
-                        else
-                        {
-                            // The first read fixes the baseline value, and later assignments are
-                            // compared against it to decide Changed.
-                            _PropertiesList.Add(key, new cProperty(sCollection, sPropertyName));
-                            cProperty cProperty = _PropertiesList[key];
-                            cProperty.Value = SEProperties.GetDocPropertyByName(RuntimeHelpers.GetObjectValue(oDocument), sCollection, sPropertyName);
-                            // A missing property outside the Custom collection shows a blocking
-                            // message box. A missing Custom property simply stays null.
-                            if (cProperty.Value == null & Operators.CompareString(sCollection.ToLower(), "custom", false) != 0)
-                            {
-                                Interaction.MsgBox("Fehler: Eigenschaft <" + sPropertyName + "> ist unbekannt in <" + sCollection + ">", MsgBoxStyle.OkOnly, null);
-                            }
-
-                            text = cProperty.Value;
-                            IsChanged = false;
-                            IsMapTarget = false;
-                        }
+                        cProperty property = _PropertiesList[key];
+                        value = property.Value;
+                        IsChanged = property.Changed;
+                        IsMapTarget = property.IsMapTarget;
                     }
-                    else if (_PropertiesList.ContainsKey(key))
+                    else
                     {
-                        cProperty cProperty = _PropertiesList[key];
-                        text = cProperty.Value;
-                        IsChanged = cProperty.Changed;
-                        IsMapTarget = cProperty.IsMapTarget;
+                        // The first read fixes the baseline value, and later assignments are
+                        // compared against it to decide Changed.
+                        _PropertiesList.Add(key, new cProperty(sCollection, sPropertyName));
+                        cProperty property = _PropertiesList[key];
+                        property.Value = SEProperties.GetDocPropertyByName(oDocument, sCollection, sPropertyName);
+                        // A missing property outside the Custom collection shows a blocking
+                        // message box. A missing Custom property simply stays null.
+                        if (property.Value == null && sCollection.ToLower() != "custom")
+                        {
+                            Interaction.MsgBox("Fehler: Eigenschaft <" + sPropertyName + "> ist unbekannt in <" + sCollection + ">", MsgBoxStyle.OkOnly);
+                        }
+
+                        value = property.Value;
+                        IsChanged = false;
+                        IsMapTarget = false;
                     }
                 }
+                else if (_PropertiesList.ContainsKey(key))
+                {
+                    cProperty property = _PropertiesList[key];
+                    value = property.Value;
+                    IsChanged = property.Changed;
+                    IsMapTarget = property.IsMapTarget;
+                }
 
-                return text;
+                return value;
             }
 
             public IEnumerator GetEnumerator() => new PropInternEnum(_PropertiesList);
@@ -612,7 +586,7 @@ namespace PropPublisher
 
             public bool MoveNext()
             {
-                position = checked(position + 1);
+                position++;
                 return position < _PropertiesList.Count;
             }
 
@@ -630,10 +604,8 @@ namespace PropPublisher
                     {
                         result = _PropertiesList.Values[position];
                     }
-                    catch (IndexOutOfRangeException projectError)
+                    catch (IndexOutOfRangeException)
                     {
-                        ProjectData.SetProjectError(projectError);
-                        IndexOutOfRangeException ex = projectError;
                         // Reading past the end of SortedList.Values throws
                         // ArgumentOutOfRangeException, not IndexOutOfRangeException, so this
                         // handler does not catch that case.
@@ -724,10 +696,7 @@ namespace PropPublisher
                         {
                             // Null is ignored until a change has happened, so an unreadable source
                             // does not clear a target that is still unchanged.
-                            if (value == null)
-                            {
-                            }
-                            else if (Operators.CompareString(_Value, value, false) != 0)
+                            if (value != null && (_Value ?? "") != value)
                             {
                                 _Changed = true;
                                 _Value = value;
@@ -737,10 +706,7 @@ namespace PropPublisher
                     else
                     {
                         _ValueInitialized = true;
-                        if (value == null)
-                        {
-                        }
-                        else
+                        if (value != null)
                         {
                             _Value = value;
                         }
@@ -776,7 +742,7 @@ namespace PropPublisher
                 get
                 {
                     string result;
-                    if (_PropCollection != null & _PropName != null)
+                    if (_PropCollection != null && _PropName != null)
                     {
                         result = _PropCollection.ToLower() + "|" + _PropName.ToLower();
                     }
