@@ -11,23 +11,22 @@ Friend Class EnvironmentInfos
 
     Public ReadOnly Property Count() As Integer
         Get
-            Dim cnt As Integer = _SeEnvInfos.Count
-            Return cnt
+            Return _SeEnvInfos.Count
         End Get
     End Property
 
     Public Sub AddEnvironment(ByVal EnvironmentName As String, ByVal EnvironmentID As String)
         ' The ID is lower-cased here and in ContainsKey and Item, so lookups match whatever the
         ' caller's casing. A duplicate ID is ignored and the first name is kept.
-        Dim Index As String = EnvironmentID.ToLower
-        If Not _SeEnvInfos.ContainsKey(Index) Then
-            Dim CI As New cEnvironmentInfo
-            CI.ID = Index
-            CI.Name = EnvironmentName
-            _SeEnvInfos.Add(Index, CI)
+        Dim EnvKey As String = EnvironmentID.ToLower
+        If Not _SeEnvInfos.ContainsKey(EnvKey) Then
+            Dim EnvInfo As New cEnvironmentInfo
+            EnvInfo.ID = EnvKey
+            EnvInfo.Name = EnvironmentName
+            _SeEnvInfos.Add(EnvKey, EnvInfo)
             ' Every added environment starts with an empty group list, so callers never see Groups
             ' as Nothing.
-            _SeEnvInfos(Index).Groups = New SortedList(Of Integer, cGroupInfo)
+            _SeEnvInfos(EnvKey).Groups = New SortedList(Of Integer, cGroupInfo)
         End If
     End Sub
 
@@ -38,8 +37,7 @@ Friend Class EnvironmentInfos
     Public Function Item(ByVal envKey As String) As cEnvironmentInfo
         ' SortedList.Item throws KeyNotFoundException for an unknown key, so check with
         ' ContainsKey first.
-        Dim rtn As cEnvironmentInfo = _SeEnvInfos.Item(envKey.ToLower)
-        Return rtn
+        Return _SeEnvInfos.Item(envKey.ToLower)
     End Function
 
     Public Function Keys(ByVal index As Integer) As String
@@ -58,9 +56,9 @@ Friend Class EnvironmentInfos
 
         logger.Info("SetupEnvironments...")
         Dim EnvCATID As String
-        Dim ToolId As Integer
+        Dim ToolIndex As Integer
         Dim CommandID As Short
-        Dim SECommandIds As Collection(Of Integer)
+        Dim ToolCommandIds As Collection(Of Integer)
         Dim GroupIndex As Integer
         Dim index As Integer
         Dim GroupCmdIndex As Integer
@@ -68,14 +66,14 @@ Friend Class EnvironmentInfos
         For index = 0 To m_Environments.Count - 1
             EnvCATID = m_Environments.Keys(index)
             logger.Debug("Environment: " & m_Environments.Values(index).ToString)
-            For ToolId = 0 To m_AddinTools.Count - 1
+            For ToolIndex = 0 To m_AddinTools.Count - 1
                 ' Only tools that are initialised, enabled, licensed and have at least one command
                 ' add groups.
-                If m_AddinTools.Values(ToolId).IsInitalised AndAlso (m_AddinTools.Values(ToolId).Enabled And m_AddinTools.Values(ToolId).IsLicensed) AndAlso m_AddinTools.Values(ToolId).Commands.Count > 0 Then
-                    Dim ToolKey As Integer = m_AddinTools.Keys(ToolId)
-                    SECommandIds = CType(m_AddinTools.Values(ToolId).Tool.GetEnvironmentCommands(EnvCATID), Collection(Of Integer))
-                    If SECommandIds IsNot Nothing Then
-                        For Each CommandID In SECommandIds
+                If m_AddinTools.Values(ToolIndex).IsInitalised AndAlso (m_AddinTools.Values(ToolIndex).Enabled And m_AddinTools.Values(ToolIndex).IsLicensed) AndAlso m_AddinTools.Values(ToolIndex).Commands.Count > 0 Then
+                    Dim ToolKey As Integer = m_AddinTools.Keys(ToolIndex)
+                    ToolCommandIds = CType(m_AddinTools.Values(ToolIndex).Tool.GetEnvironmentCommands(EnvCATID), Collection(Of Integer))
+                    If ToolCommandIds IsNot Nothing Then
+                        For Each CommandID In ToolCommandIds
                             Parms = Nothing
                             ' Any failure here skips only this one command, for example a command
                             ' with no group entry or a non-numeric part.
@@ -83,7 +81,7 @@ Friend Class EnvironmentInfos
                                 ' The group string is "name:commandIndex:groupIndex". Missing
                                 ' parts default to 1, so "Draw:3" gives group Draw, command index
                                 ' 3 and group index 1.
-                                Parms = m_AddinTools.Values(ToolId).Groups(CommandID).Split(CChar(":"))
+                                Parms = m_AddinTools.Values(ToolIndex).Groups(CommandID).Split(":"c)
                                 If Parms.Length > 1 Then
                                     GroupCmdIndex = CInt(Parms(1))
                                 Else

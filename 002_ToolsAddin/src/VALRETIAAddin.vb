@@ -62,7 +62,7 @@ Public Class VALRETIAAddin
         End Try
         myVersion = Nothing
         ' logger is Nothing until this call, so no logging may move above it.
-        InitLogging(Me.[GetType]().Namespace)
+        InitLogging(Me.GetType().Namespace)
         logger.Info("-------------------------------------------------------")
         logger.Info("--- OnConnection: VALRETIA SE TOOLS Addin for Solid Edge")
         logger.Info("-------------------------------------------------------")
@@ -125,7 +125,6 @@ Public Class VALRETIAAddin
         If GenerateEnvironmentCommands(environment.CATID) Then
             logger.Info("SetAddinInfo for " & m_Environments.Item(environment.CATID).Name & " (" & environment.CATID & ")")
             Dim filename As String = Assembly.GetExecutingAssembly().Location
-            Dim dllPath As String = My.Application.Info.DirectoryPath
             ' This assembly's module handle is the resource handle passed to SetAddInInfo. Each
             ' environment connection overwrites it.
             ResourceHandle = Win32.api_LoadLibrary(filename)
@@ -159,7 +158,7 @@ Public Class VALRETIAAddin
                                     ' Without a help file of its own, the command points into the
                                     ' release notes at its ID rounded down to the hundred by
                                     ' integer division, so 1234 gives 1200.
-                                    .Buttons(index).HelpContextId = CInt(.CommandIds(index) \ 100) * 100
+                                    .Buttons(index).HelpContextId = (.CommandIds(index) \ 100) * 100
                                 Else
                                     .Buttons(index).HelpFile = .CommandHelpFile(index)
                                     .Buttons(index).HelpContextId = .CommandHelpIndex(index)
@@ -227,7 +226,7 @@ Public Class VALRETIAAddin
                         If Not m_UseHTMLHelp Then
                             If .CommandHelpFile(Index) = "" Then
                                 Button.HelpFile = m_ReleasenotesHelpFile
-                                Button.HelpContextId = CInt(.CommandIds(Index) \ 100) * 100
+                                Button.HelpContextId = (.CommandIds(Index) \ 100) * 100
                             Else
                                 Button.HelpFile = .CommandHelpFile(Index)
                                 Button.HelpContextId = .CommandHelpIndex(Index)
@@ -382,7 +381,7 @@ Public Class VALRETIAAddin
     Private Sub LoadEmbeddedConfig(ByVal assemblyNamespace As String, ByVal configFileName As String, ByVal asm As Assembly)
         ' The resource must be embedded under "<namespace>.log4netConfig.xml", with the namespace
         ' taken from this type.
-        Dim configStream As Stream = asm.GetManifestResourceStream(Convert.ToString((assemblyNamespace & Convert.ToString("."))) & configFileName)
+        Dim configStream As Stream = asm.GetManifestResourceStream(assemblyNamespace & "." & configFileName)
         log4net.Config.XmlConfigurator.Configure(configStream)
         configStream.Close()
     End Sub
